@@ -6,6 +6,8 @@ Module Module1
     Sub Main(ByVal args() As String)
         Dim Times As New NumberList()
         Dim TimesCount As Integer = 4
+        ' 30000 ms is 30 seconds.
+        Dim Timeout As Integer = 30000
 
         Console.WriteLine()
 
@@ -31,13 +33,14 @@ Module Module1
                 If Not params("p") Is Nothing Then Pass = params("p")
                 ' A non-numeric -n value makes CInt throw and ends the program.
                 If Not params("n") Is Nothing Then TimesCount = CInt(params("n"))
+                If Not params("t") Is Nothing Then Timeout = CInt(params("t"))
 
                 Console.WriteLine("Pinging " & Address & " " & TimesCount.ToString & " times:")
 
                 ' Loop for TimesCount 
                 For a = 1 To TimesCount
                     ' A failed request still adds 0 ms, which lowers the minimum and the average.
-                    Times.Add(PingHttpHost(Address, User, Pass))
+                    Times.Add(PingHttpHost(Address, User, Pass, Timeout))
                 Next
 
                 Console.WriteLine()
@@ -47,7 +50,7 @@ Module Module1
         End Select
     End Sub
 
-    Private Function PingHttpHost(ByVal host As String, ByVal user As String, ByVal password As String) As Int32
+    Private Function PingHttpHost(ByVal host As String, ByVal user As String, ByVal password As String, ByVal timeout As Int32) As Int32
         Dim ms As Int32
         ' Timing starts before the request is built and stops once the response headers arrive. It
         ' includes any redirects.
@@ -55,8 +58,7 @@ Module Module1
         Dim request As HttpWebRequest = CType(WebRequest.Create(host), HttpWebRequest)
 
         request.Method = "GET"
-        ' 30000 ms is 30 seconds.
-        request.Timeout = 30000
+        request.Timeout = timeout
         request.UserAgent = "httpping/v1"
         request.AllowAutoRedirect = True
         request.MaximumAutomaticRedirections = 5

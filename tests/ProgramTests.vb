@@ -50,6 +50,17 @@ Public Class ProgramTests
         Assert.Contains(" Unable to connect to: http://" & closed, Run(closed, "-n", "1"))
     End Sub
 
+    <Fact>
+    Public Sub TimeoutEndsASlowRequest()
+        Using server As New TestServer(Sub(context)
+                                           Threading.Thread.Sleep(1000)
+                                           Reply(context, 200, "late")
+                                       End Sub)
+            Assert.Contains(" Unable to connect to: http://" & server.Url, Run(server.Url, "-n", "1", "-t", "200"))
+            Assert.Contains(" Reply with status-code: 200 ", Run(server.Url, "-n", "1", "-t", "5000"))
+        End Using
+    End Sub
+
     Private Shared Sub Reply(context As HttpListenerContext, status As Integer, body As String)
         Dim bytes = Text.Encoding.ASCII.GetBytes(body)
         context.Response.StatusCode = status
