@@ -97,8 +97,8 @@ Friend Class TestServer : Implements IDisposable
                              Threading.Interlocked.Increment(Requests)
                              handler(context)
                              context.Response.Close()
-                         Catch ex As HttpListenerException
-                         Catch ex As ObjectDisposedException
+                         Catch ex As Exception
+                             ' A client that timed out, or the listener closing; the loop ends once it stops listening.
                          End Try
                      End While
                  End Sub)
