@@ -39,8 +39,9 @@ Module Module1
 
                 ' Loop for TimesCount 
                 For a = 1 To TimesCount
-                    ' A failed request still adds 0 ms, which lowers the minimum and the average.
-                    Times.Add(PingHttpHost(Address, User, Pass, Timeout))
+                    ' A failed request returns -1 and is left out, so it lowers neither the minimum nor the average.
+                    Dim ms As Int32 = PingHttpHost(Address, User, Pass, Timeout)
+                    If ms <> -1 Then Times.Add(ms)
                 Next
 
                 Console.WriteLine()
@@ -51,7 +52,7 @@ Module Module1
     End Sub
 
     Private Function PingHttpHost(ByVal host As String, ByVal user As String, ByVal password As String, ByVal timeout As Int32) As Int32
-        Dim ms As Int32
+        Dim ms As Int32 = -1
         ' Timing starts before the request is built and stops once the response headers arrive. It
         ' includes any redirects.
         Dim startTime As DateTime = DateTime.Now

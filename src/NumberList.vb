@@ -6,7 +6,7 @@ Public Class NumberList : Implements IDisposable
 
     Sub New()
         _list = New List(Of Int32)
-        ' -1 means no value yet, so an empty list reports -1 for both.
+        ' -1 means no value yet, so an empty list reports -1 for both, and for the average.
         _minimum = -1
         _maximum = -1
         disposedValue = False
@@ -26,6 +26,7 @@ Public Class NumberList : Implements IDisposable
 
     Public Function Average() As Int32
         Dim total As Int32 = 0
+        If _list.Count = 0 Then Return -1
         For Each i As Int32 In _list
             total = total + i
         Next

@@ -48,6 +48,17 @@ Public Class ProgramTests
         End Using
         Dim closed = "127.0.0.1:" & TestServer.FreePort() & "/"
         Assert.Contains(" Unable to connect to: http://" & closed, Run(closed, "-n", "1"))
+        ' A failed request is left out of the times: a 404, then a reply after 100 ms.
+        Dim served = 0
+        Using server As New TestServer(Sub(context)
+                                           served += 1
+                                           If served = 2 Then Threading.Thread.Sleep(100)
+                                           Reply(context, If(served = 1, 404, 200), "")
+                                       End Sub)
+            Dim summary = Regex.Match(Run(server.Url, "-n", "2"), " Minimum: (\d+)ms, Maximum: \d+ms, Average: (\d+)ms")
+            Assert.InRange(CInt(summary.Groups(1).Value), 100, Integer.MaxValue)
+            Assert.InRange(CInt(summary.Groups(2).Value), 100, Integer.MaxValue)
+        End Using
     End Sub
 
     <Fact>
