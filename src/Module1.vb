@@ -87,13 +87,14 @@ Module Module1
             Console.WriteLine(" Unauthorized to access: " & host)
         Catch ex As WebException
             ' GetResponse also reports timeouts and error status codes such as 404 or 401 as
-            ' WebException.
+            ' WebException. An error status carries its response, which is closed to free the connection.
+            If Not ex.Response Is Nothing Then ex.Response.Close()
             Console.WriteLine(" Unable to connect to: " & host)
         Catch ex As Exception
             Console.WriteLine(" Unknown error: " & host)
         End Try
 
-        ' Stays 0 when any error was caught.
+        ' Stays -1 when any error was caught.
         Return ms
     End Function
 
